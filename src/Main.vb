@@ -6,9 +6,10 @@ Module Main
 
             Processor = New TwainProcessor
 
-            ' Loops until ProcessInput returns False; ReadLine gives Nothing at end of input.
-            While Processor.ProcessInput(Console.ReadLine)
-
+            ' Loops until ProcessInput returns False, or until the input ends (ReadLine gives Nothing).
+            Dim line As String = Console.ReadLine
+            While line IsNot Nothing AndAlso Processor.ProcessInput(line)
+                line = Console.ReadLine
             End While
         Finally
             Processor = Nothing
