@@ -364,17 +364,13 @@ Public Class EZTwain
 
 #Region "DIBs"
     Private Shared Function AddImage(image As Bitmap) As IntPtr
-        SyncLock mDIBs
-            mNextDIB += 1
-            mDIBs.Add(New IntPtr(mNextDIB), image)
-            Return New IntPtr(mNextDIB)
-        End SyncLock
+        mNextDIB += 1
+        mDIBs.Add(New IntPtr(mNextDIB), image)
+        Return New IntPtr(mNextDIB)
     End Function
     Public Shared Sub DIB_Free(hdib As IntPtr)
-        SyncLock mDIBs
-            mDIBs(hdib).Dispose()
-            mDIBs.Remove(hdib)
-        End SyncLock
+        mDIBs(hdib).Dispose()
+        mDIBs.Remove(hdib)
     End Sub
     'Writes the image in a file format into the buffer when size holds it; returns the bytes it takes
     Public Shared Function DIB_WriteToBuffer(hdib As IntPtr, format As Integer, ByRef buffer As Byte, size As Integer) As Integer
