@@ -56,7 +56,7 @@ Public Class TwainMessagePump
                 Marshal.StructureToPtr(m, ptrMessage, True)
 
                 'If twain processed the message, don't continue processing it.
-                TwainMessage = (TwainWndProc(ptrMessage) = 0)
+                TwainMessage = (TwainWndProc(ptrMessage) <> 0)
 
             Catch exc As Exception
                 'Ignore the exception

@@ -86,7 +86,7 @@ Partial Public Class TwainProcessor
                 End If
             End If
         Catch ex As Exception
-            'Ignore errors
+            Return NAck(ex)
         Finally
             If hDIB <> IntPtr.Zero Then EZTwain.DIB_Free(hDIB)
         End Try

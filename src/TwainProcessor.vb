@@ -234,12 +234,12 @@ Partial Public Class TwainProcessor
             'See if the call exists
             If mFunctionCall.ContainsKey(CallName) Then
                 Dim waitFor As Integer = DEFAULT_TIME_OUT
+                'Make sure execution is flagged
+                mPump.ExecutionTime = 0
+                mPump.Executing = True
                 If CallName = FunctionCalls.Acquire Then
                     'Bring the pump to the front
                     mPump.BringToFront()
-                    'Make sure execution is flagged
-                    mPump.ExecutionTime = 0
-                    mPump.Executing = True
                     'Process refresh, allowing the window to render properly
                     Application.DoEvents()
                     'Add to the wait if acquire
@@ -289,8 +289,8 @@ Partial Public Class TwainProcessor
             System.Threading.Thread.Sleep(WATCH_WAIT)
             pump.ExecutionTime += WATCH_WAIT
             If pump.Visible AndAlso pump.ExecutionTime >= ACQUIRE_FINISHED_WAIT * 2 Then
-                'Lower the window
-                pump.Visible = False
+                'Lower the window, on the pump's own thread
+                pump.BeginInvoke(New MethodInvoker(Sub() pump.Visible = False))
             End If
         Loop Until pump.ExecutionTime > joinTime
         'We've realized we are still being blocked, see if we are not pumping messages
@@ -354,7 +354,11 @@ Partial Public Class TwainProcessor
             callArgSerial = (String.Empty & s(2)).Trim
             If callArgSerial IsNot Nothing AndAlso callArgSerial.Length > 0 Then
                 'Deserialize and execute the function, returning the result
-                callArgs = CType(BinaryDeserialize(callArgSerial), Object())
+                Try
+                    callArgs = CType(BinaryDeserialize(callArgSerial), Object())
+                Catch ex As Exception
+                    Return NAck(ex)
+                End Try
             End If
         End If
         Return ExecuteCall(CType(callIndex, FunctionCalls), callArgs)

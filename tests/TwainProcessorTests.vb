@@ -27,8 +27,8 @@ Public Class TwainProcessorTests
         End Using
     End Function
 
-    'exec NAME ARGS, which must answer ACK; gives the payload
-    Private Shared Function Exec(name As String, ParamArray args As Object()) As Object()
+    'The line exec NAME ARGS
+    Private Shared Function Command(name As String, ParamArray args As Object()) As String
         Dim line As String = "exec " & name
         If args.Length > 0 Then
             Using ms As New MemoryStream
@@ -36,7 +36,12 @@ Public Class TwainProcessorTests
                 line &= " " & Convert.ToBase64String(ms.ToArray)
             End Using
         End If
-        Dim answer As String() = Send(line).Split(vbTab(0))
+        Return line
+    End Function
+
+    'exec NAME ARGS, which must answer ACK; gives the payload
+    Private Shared Function Exec(name As String, ParamArray args As Object()) As Object()
+        Dim answer As String() = Send(Command(name, args)).Split(vbTab(0))
         Assert.Equal("ACK", answer(0))
         Return CType(Decode(answer(1)), Object())
     End Function
@@ -54,6 +59,22 @@ Public Class TwainProcessorTests
         Exec("Shutdown")
         Assert.True(Ok("OpenSource", ""))
     End Sub
+
+    'Starts the built program, writes the lines and ends its input; gives what it wrote once it has ended
+    Private Shared Function RunProgram(ParamArray lines As String()) As String
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Twain32.exe") & """") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        Using program As Process = Process.Start(start)
+            Dim output As Task(Of String) = program.StandardOutput.ReadToEndAsync
+            For Each line As String In lines
+                program.StandardInput.WriteLine(line)
+            Next
+            program.StandardInput.Close()
+            If Not program.WaitForExit(60000) Then program.Kill()
+            Assert.Equal(0, program.ExitCode)
+            Return output.Result.TrimEnd
+        End Using
+    End Function
 
     Private Shared Function Page(index As Object, format As Integer) As Bitmap
         Return New Bitmap(New MemoryStream(CType(Exec("DIB_GetAsFormat", index, format)(0), Byte())))
@@ -76,22 +97,14 @@ Public Class TwainProcessorTests
         Assert.True(more)
         Assert.IsType(Of EntryPointNotFoundException)(Decode(Send("exec NoSuchCall").Split(vbTab(0))(1))(0))
         Assert.IsType(Of NullReferenceException)(Decode(Send("exec SetResolution").Split(vbTab(0))(1))(0))
+        Assert.IsType(Of FormatException)(Decode(Send("exec State abc").Split(vbTab(0))(1))(0))
         Assert.Equal("ACK", Send("exit", more))
         Assert.False(more)
     End Sub
 
     <Fact>
     Public Sub ProgramEndsWhenItsInputEndsWithoutExit()
-        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Twain32.exe") & """") With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-        Using program As Process = Process.Start(start)
-            Dim output As Task(Of String) = program.StandardOutput.ReadToEndAsync
-            program.StandardInput.WriteLine("help")
-            program.StandardInput.Close()
-            If Not program.WaitForExit(60000) Then program.Kill()
-            Assert.Equal(0, program.ExitCode)
-            Assert.Equal("ACK" & vbTab & "Exec Help Exit", output.Result.TrimEnd)
-        End Using
+        Assert.Equal("ACK" & vbTab & "Exec Help Exit", RunProgram("help"))
     End Sub
 
     <Fact>
@@ -165,6 +178,10 @@ Public Class TwainProcessorTests
         Assert.Equal(True, Exec("DIB_GetAsFormat", index, 5)(0))
         Exec("DIB_Free", index)
         Assert.Equal(True, Exec("DIB_GetAsFormat", index, 2)(0))
+        'A page made for longer than half a second: the watchdog lowers the pump meanwhile
+        Dim answers As String() = RunProgram(Command("OpenSource", ""), Command("SetPixelType", 2), Command("SetPaperSize", 4),
+                                             Command("SetResolution", 600.0), Command("Acquire")).Split(vbLf(0))
+        Assert.Equal(1, Decode(answers(4).Split(vbTab(0))(1))(0))
     End Sub
 
     <Fact>
