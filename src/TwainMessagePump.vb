@@ -2,19 +2,19 @@ Imports System.Runtime.InteropServices
 Public Class TwainMessagePump
     Inherits Form
     ''' <summary>
-    ''' Number of seconds this form has been executing.
+    ''' Number of milliseconds this form has been executing.
     ''' </summary>
     Private mExecutionTime As Long
 
     ''' <summary>
-    ''' Specifies whether the form has completed initialization code. When true,
-    ''' execution time is started.
+    ''' Specifies whether a call is executing. While true, each message that TWAIN
+    ''' handles restarts the execution time.
     ''' </summary>
     Private mExecuting As Boolean
 
     Private Const WM_CLOSE As Integer = &H10
     ''' <summary>
-    ''' Seconds counted elsewhere; DefWndProc zeroes this on each message the hook handles while
+    ''' Milliseconds counted by the watchdog; DefWndProc zeroes this on each message the hook handles while
     ''' executing, so it measures idle time.
     ''' </summary>
     Public Property ExecutionTime As Long
@@ -94,9 +94,7 @@ Public Class TwainMessagePump
     ''' Override WndProc to sense a close message by checking for WM_CLOSE message.
     ''' </summary>
     Protected Overrides Sub WndProc(ByRef m As Message)
-        Const MSG_CLOSE As Integer = &H10
-
-        If (m.Msg = MSG_CLOSE) Then
+        If (m.Msg = WM_CLOSE) Then
             Try
             Catch exc As Exception
                 'Ignore, app is in process of closing
@@ -132,7 +130,7 @@ Public Class TwainMessagePump
         Focus()
     End Sub
 
-    Public Sub SendToBack()
+    Public Overloads Sub SendToBack()
         Visible = False
     End Sub
 End Class
