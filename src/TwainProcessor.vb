@@ -180,18 +180,19 @@ Partial Public Class TwainProcessor
     'Add a DIB representation
     Private Function AddDIB(hDIB As IntPtr) As Integer
         Dim idx As Integer = mDIB.Count
-        Dim page As Integer = 0
+        'Stored as file format 0 (TIFF), which DIB_GetAsFormat gives back as stored
+        Dim fmt As Integer = 0
         If hDIB <> IntPtr.Zero Then
-            Dim sz As Integer = CInt(EZTwain.DIB_WriteToBuffer(hDIB, page, Nothing, 0))
+            Dim sz As Integer = CInt(EZTwain.DIB_WriteToBuffer(hDIB, fmt, Nothing, 0))
             If sz > 0 Then
                 Dim buffer(0 To sz - 1) As Byte
-                EZTwain.DIB_WriteToBuffer(hDIB, page, buffer(0), sz)
+                EZTwain.DIB_WriteToBuffer(hDIB, fmt, buffer(0), sz)
                 mDIB.Add(idx, buffer)
             Else
-                idx = 0
+                idx = NULL_INDEX
             End If
         Else
-            idx = 0
+            idx = NULL_INDEX
         End If
         Return idx
     End Function
@@ -432,9 +433,9 @@ Partial Public Class TwainProcessor
     Private Function ParseInput(ByVal input As String) As String()
 
         input = (String.Empty & input).Trim
-        Dim x As MatchCollection = Regex.Matches(input, Patterns.cmd)
+        Dim matches As MatchCollection = Regex.Matches(input, Patterns.cmd)
         Dim s(-1) As String
-        For Each m As Match In x
+        For Each m As Match In matches
             If m.Value.Length > 0 Then
                 ReDim Preserve s(0 To s.Length)
                 s(s.Length - 1) = m.Value
