@@ -56,8 +56,6 @@ Partial Public Class TwainProcessor
     Private Function DIB_Free(Args() As Object) As Boolean
         Dim index As Integer = CInt(Args(0))
         If 0 <= index AndAlso index < mDIB.Count Then
-            'Release the DIB
-            If mDIB(index) IsNot Nothing Then mDIB(index) = Nothing
             'Lose the reference and free the memory
             mDIB(index) = Nothing
         End If
