@@ -55,7 +55,7 @@ Public Class TwainMessagePump
                 'Copy the current message structure to the newly allocated pointer location
                 Marshal.StructureToPtr(m, ptrMessage, True)
 
-                'If twain processed the message, don't continue processing it.
+                'Note whether TWAIN processed the message
                 TwainMessage = (TwainWndProc(ptrMessage) <> 0)
 
             Catch exc As Exception
